@@ -1,0 +1,10 @@
+Class DbServerQueriesDB2
+	Implements IDbServerQueries
+
+	''' <summary>
+	''' The query text comes from resources and is Nothing if that resource is missing.
+	''' </summary>
+	Function GetFields() As String Implements IDbServerQueries.GetFields
+		Return My.Resources.Db2GetFields
+	End Function
+End Class

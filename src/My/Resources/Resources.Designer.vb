@@ -1,0 +1,98 @@
+Namespace My.Resources
+
+    '''<summary>
+    '''  A strongly-typed resource class, for looking up localized strings, etc.
+    '''</summary>
+    <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0"),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(),  _
+     Global.Microsoft.VisualBasic.HideModuleNameAttribute()>  _
+    Friend Module Resources
+
+        Private resourceMan As Global.System.Resources.ResourceManager
+
+        Private resourceCulture As Global.System.Globalization.CultureInfo
+
+        '''<summary>
+        '''  Returns the cached ResourceManager instance used by this class.
+        '''</summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("RenlaLix.Resources", GetType(Resources).Assembly)
+                    resourceMan = temp
+                End If
+                Return resourceMan
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Overrides the current thread's CurrentUICulture property for all
+        '''  resource lookups using this strongly typed resource class.
+        '''</summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Friend Property Culture() As Global.System.Globalization.CultureInfo
+            Get
+                Return resourceCulture
+            End Get
+            Set
+                resourceCulture = value
+            End Set
+        End Property
+
+        '''<summary>
+        '''  Looks up the DB2 column query.
+        '''</summary>
+        Friend ReadOnly Property Db2GetFields() As String
+            Get
+                Return ResourceManager.GetString("Db2GetFields", resourceCulture)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up the MySQL column query.
+        '''</summary>
+        Friend ReadOnly Property MySqlGetFields() As String
+            Get
+                Return ResourceManager.GetString("MySqlGetFields", resourceCulture)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up the NuoDB column query.
+        '''</summary>
+        Friend ReadOnly Property NuoDbGetFields() As String
+            Get
+                Return ResourceManager.GetString("NuoDbGetFields", resourceCulture)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up the Oracle column query.
+        '''</summary>
+        Friend ReadOnly Property OraGetFields() As String
+            Get
+                Return ResourceManager.GetString("OraGetFields", resourceCulture)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up the SQL Server CE column query.
+        '''</summary>
+        Friend ReadOnly Property SqlCeGetFields() As String
+            Get
+                Return ResourceManager.GetString("SqlCeGetFields", resourceCulture)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up the SQL Server column query.
+        '''</summary>
+        Friend ReadOnly Property SqlGetFields() As String
+            Get
+                Return ResourceManager.GetString("SqlGetFields", resourceCulture)
+            End Get
+        End Property
+    End Module
+End Namespace
