@@ -11,8 +11,8 @@ Friend Class RtdTopic
         Me.Column = column
     End Sub
 
-    Friend Property Row As RtdRow
-    Friend Property Column As RtdColumn
+    Friend Property Row As RtdRow Implements IRtdTopic.Row
+    Friend Property Column As RtdColumn Implements IRtdTopic.Column
     Private LastUpdate As DateTime
     Private LastValue As Object
 

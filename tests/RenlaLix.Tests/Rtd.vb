@@ -1,0 +1,51 @@
+''' <summary>
+''' Starts RenlaLix as Excel does, with the settings of a test in RenlaLix.dll.config, and counts
+''' the server's UpdateNotify calls.
+''' </summary>
+Friend Class Rtd
+    Implements IRTDUpdateEvent
+
+    Friend ReadOnly Server As IRtdServer
+    Private ReadOnly Updated As New Threading.AutoResetEvent(False)
+
+    Friend Shared ReadOnly BinDirectory As String = Path.GetDirectoryName(New Uri(GetType(RtdServer).Assembly.CodeBase).LocalPath)
+
+    ''' <summary>
+    ''' Writes settings, "key=value" each, into RenlaLix.dll.config, then creates the server by its
+    ''' ProgId and calls ServerStart.
+    ''' </summary>
+    Friend Sub New(ParamArray settings As String())
+        Dim lines = settings.Select(Function(s) String.Format("<add key=""{0}"" value=""{1}"" />", s.Split("="c)(0), s.Substring(s.IndexOf("="c) + 1)))
+        File.WriteAllText(Path.Combine(BinDirectory, "RenlaLix.dll.config"),
+                          "<configuration><appSettings>" & String.Join("", lines) & "</appSettings></configuration>")
+        Server = CType(CreateObject("galtario.rtd"), IRtdServer)
+        Assert.Equal(1, Server.ServerStart(Me))
+    End Sub
+
+    Public Sub UpdateNotify() Implements IRTDUpdateEvent.UpdateNotify
+        Updated.Set()
+    End Sub
+
+    Friend Function Connect(ByVal topicId As Integer, ParamArray strings As Object()) As Object
+        Dim getNewValues As Boolean
+        Return Server.ConnectData(topicId, strings, getNewValues)
+    End Function
+
+    ''' <summary>
+    ''' Waits for UpdateNotify and refreshes, until the topic has a new value that satisfies
+    ''' accept or the seconds pass. Returns that value, or Nothing.
+    ''' </summary>
+    Friend Function WaitFor(ByVal topicId As Integer, ByVal accept As Func(Of Object, Boolean), Optional ByVal seconds As Integer = 20) As Object
+        Dim deadline = Date.Now.AddSeconds(seconds)
+        While Date.Now < deadline
+            If Updated.WaitOne(deadline - Date.Now) Then
+                Dim count As Integer
+                Dim data = Server.RefreshData(count)
+                For n = 0 To count - 1
+                    If CInt(data.GetValue(0, n)) = topicId AndAlso accept(data.GetValue(1, n)) Then Return data.GetValue(1, n)
+                Next
+            End If
+        End While
+        Return Nothing
+    End Function
+End Class

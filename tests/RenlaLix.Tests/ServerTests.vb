@@ -1,0 +1,24 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class ServerTests
+    Private Shared Function IsNA(ByVal value As Object) As Boolean
+        Return TypeOf value Is ErrorWrapper AndAlso CType(value, ErrorWrapper).ErrorCode = &H800A07FA
+    End Function
+
+    <Fact>
+    Public Sub StatusTopicsAnswerAndUnknownNamesGiveNA()
+        Dim rtd As New Rtd("RefreshTimerInterval=1500")
+        Try
+            Dim getNewValues As Boolean
+            Dim version = rtd.Server.ConnectData(1, New Object() {"RTD_SERVER_VERSION"}, getNewValues)
+            Assert.Equal("2.0", version)
+            Assert.True(getNewValues)
+            Assert.Equal(1500, rtd.Connect(2, "rtd_server_RefreshTimerInterval", "ignored"))
+            Assert.True(IsNA(rtd.Server.ConnectData(3, New Object() {"NOSUCHNAME"}, getNewValues)))
+            Assert.False(getNewValues)
+            Assert.True(IsNA(rtd.Connect(4)))
+        Finally
+            rtd.Server.ServerTerminate()
+        End Try
+    End Sub
+End Class
