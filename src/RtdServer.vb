@@ -99,7 +99,7 @@ Public Class RtdServer
                 topic = RtdManager.CreateTopic(Strings)
                 If topic Is Nothing Then
                     If RtdConfiguration.TraceDownload Then
-                        RtdTrace.WriteLine("{0} {1,-7} {2}", Strings)
+                        RtdTrace.WriteLine("{0} {1,-7} {2}", CType(Strings, Object()))
                     End If
                     Return ExcelFunctions.CVErr(ExcelFunctions.CVErrEnum.ErrNA)
                 End If

@@ -21,4 +21,19 @@ Public Class ServerTests
             rtd.Server.ServerTerminate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub TraceDownloadWritesTheLogUnderTheLocalFolder()
+        Dim logFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Galtario", "RealTimeToExcel", "test-trace.log")
+        Dim rtd As New Rtd("TraceDownload=True", "LogFilename=test-trace.log")
+        Try
+            Assert.Equal(True, rtd.Connect(1, "RTD_SERVER_TRACEDOWNLOAD"))
+            Assert.True(IsNA(rtd.Connect(2, "NoSuchProvider", "MSFT", "Last")))
+        Finally
+            rtd.Server.ServerTerminate()
+        End Try
+        Dim log = File.ReadAllText(logFile)
+        Assert.Contains("Server started", log)
+        Assert.Contains("NoSuchProvider MSFT    Last", log)
+    End Sub
 End Class
