@@ -15,16 +15,38 @@ Friend Class Rtd
     ''' ProgId and calls ServerStart.
     ''' </summary>
     Friend Sub New(ParamArray settings As String())
-        Dim lines = settings.Select(Function(s) String.Format("<add key=""{0}"" value=""{1}"" />", s.Split("="c)(0), s.Substring(s.IndexOf("="c) + 1)))
-        File.WriteAllText(Path.Combine(BinDirectory, "RenlaLix.dll.config"),
-                          "<configuration><appSettings>" & String.Join("", lines) & "</appSettings></configuration>")
+        File.WriteAllText(Path.Combine(BinDirectory, "RenlaLix.dll.config"), Configuration(settings))
         Server = CType(CreateObject("galtario.rtd"), IRtdServer)
         Assert.Equal(1, Server.ServerStart(Me))
     End Sub
 
+    ''' <summary>
+    ''' A configuration file with settings, "key=value" each, as its appSettings.
+    ''' </summary>
+    Friend Shared Function Configuration(ByVal settings As IEnumerable(Of String)) As String
+        Dim lines = settings.Select(Function(s) String.Format("<add key=""{0}"" value=""{1}"" />", s.Split("="c)(0), s.Substring(s.IndexOf("="c) + 1)))
+        Return "<configuration><appSettings>" & String.Join("", lines) & "</appSettings></configuration>"
+    End Function
+
     Public Sub UpdateNotify() Implements IRTDUpdateEvent.UpdateNotify
         Updated.Set()
     End Sub
+
+    ''' <summary>
+    ''' Terminates the server and waits until its web loader has stopped, so that the next test
+    ''' starts with none running.
+    ''' </summary>
+    Friend Sub Terminate()
+        Server.ServerTerminate()
+        Dim loader = CType(GetType(RtdManager).GetField("WebDataManager", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), DataManager)
+        While loader.IsRunning
+            Threading.Thread.Sleep(50)
+        End While
+    End Sub
+
+    Friend Function Notified(Optional ByVal seconds As Integer = 20) As Boolean
+        Return Updated.WaitOne(seconds * 1000)
+    End Function
 
     Friend Function Connect(ByVal topicId As Integer, ParamArray strings As Object()) As Object
         Dim getNewValues As Boolean
