@@ -174,9 +174,9 @@ Friend NotInheritable Class RtdConfiguration
             table.DefaultSchema = ConfigurationHelper.GetString(settings, "DefaultSchema", Nothing)
             Dim connectionStrings As System.Configuration.ConnectionStringsSection = config.ConnectionStrings
             For Each connSetting As System.Configuration.ConnectionStringSettings In connectionStrings.ConnectionStrings
-                ' Takes only the first entry whose source file is known. Any later entries are
-                ' ignored.
-                If Not String.IsNullOrEmpty(connSetting.ElementInformation.Source) Then
+                ' Takes only the first entry that the provider's own file holds, not one inherited
+                ' from machine.config. Any later entries are ignored.
+                If connSetting.ElementInformation.IsPresent Then
                     table.ProviderName = connSetting.ProviderName
                     table.ConnectionString = connSetting.ConnectionString
                     Exit For
