@@ -1,5 +1,3 @@
-Imports System.Data.Common
-
 ''' <summary>
 ''' Runs with a command that has its connection and transaction, and sets its text itself.
 ''' </summary>

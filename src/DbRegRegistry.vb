@@ -1,5 +1,3 @@
-Imports Microsoft.Win32
-
 ''' <summary>
 ''' The registration store: the product code is kept under HKCU Software\Galtario\ProductAndVersion.
 ''' </summary>

@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 ''' <summary>
 ''' Selects the culture of the product's resources.
 ''' </summary>
