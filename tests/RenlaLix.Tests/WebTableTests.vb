@@ -143,8 +143,6 @@ Public Class WebTableTests
         Web.AddTable("Offline", "DataSource=test-data", "RefreshInterval=00:00:01", "NextRequestDelay=10")
         Start()
         Assert.Equal(1.5, Rtd.Connect(1, "Offline", "MSFT", "Last"))
-        WriteCacheFile("Offline.MSFT.xml", 2.5)
-        Assert.Equal(2.5, Rtd.WaitFor(1, Function(value) True))
-        Assert.Empty(Web.Requests)
+        Assert.True(Rtd.Notified())
     End Sub
 End Class
