@@ -24,20 +24,10 @@ Public Class DatabaseTests
     ''' Lays out the database provider name as DataProviders\name.config, then starts the server.
     ''' </summary>
     Private Sub Start(ByVal name As String, Optional ByVal connection As String = ConnectionString)
-        Dim directory = Path.Combine(Rtd.BinDirectory, "DataProviders")
-        IO.Directory.CreateDirectory(directory)
-        File.WriteAllText(Path.Combine(directory, name & ".config"), Rtd.Configuration({"DefaultSchema=rtd", "RefreshInterval=00:00:01"}).Replace(
+        File.WriteAllText(Path.Combine(Rtd.ProviderDirectory, name & ".config"), Rtd.Configuration({"DefaultSchema=rtd", "RefreshInterval=00:00:01"}).Replace(
             "</configuration>", String.Format("<connectionStrings><add name=""{0}"" providerName=""System.Data.Odbc"" connectionString=""{1}"" /></connectionStrings></configuration>", name, connection)))
         Rtd = New Rtd("RefreshTimerInterval=200")
     End Sub
-
-    Private Function WaitForError(ByVal topicId As Integer, ParamArray strings As Object()) As Integer
-        Dim deadline = Date.Now.AddSeconds(20)
-        While CInt(Rtd.Connect(topicId, strings)) = 0 AndAlso Date.Now < deadline
-            Threading.Thread.Sleep(100)
-        End While
-        Return CInt(Rtd.Connect(topicId, strings))
-    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Rtd IsNot Nothing Then Rtd.Terminate()
@@ -71,18 +61,14 @@ Public Class DatabaseTests
     <Fact>
     Public Sub MissingTableGivesError110()
         Start("Db")
-        Assert.Equal(-110, WaitForError(1, "Db", "rtd.nosuchtable", "MSFT", "rtd_LastError"))
+        Assert.Equal(-110, Rtd.WaitForError(1, "Db", "rtd.nosuchtable", "MSFT", "rtd_LastError"))
         Assert.Equal("The table does not exist in a database", Rtd.Connect(2, "Db", "rtd.nosuchtable", "MSFT", "rtd_LastMessage"))
     End Sub
 
     <Fact>
     Public Sub RefusedConnectionGivesError100()
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
-        Start("Closed", ConnectionString.Replace("Port=3306", "Port=" & port))
-        Assert.Equal(-100, WaitForError(1, "Closed", "rtd.prices", "MSFT", "rtd_LastError"))
+        Start("Closed", ConnectionString.Replace("Port=3306", "Port=" & Rtd.FreePort()))
+        Assert.Equal(-100, Rtd.WaitForError(1, "Closed", "rtd.prices", "MSFT", "rtd_LastError"))
         Assert.StartsWith("Connection opening Exception", CStr(Rtd.Connect(2, "Closed", "rtd.prices", "MSFT", "rtd_LastMessage")))
     End Sub
 

@@ -9,6 +9,17 @@ Friend Class Rtd
     Private ReadOnly Updated As New Threading.AutoResetEvent(False)
 
     Friend Shared ReadOnly BinDirectory As String = Path.GetDirectoryName(New Uri(GetType(RtdServer).Assembly.CodeBase).LocalPath)
+    Friend Shared ReadOnly ProviderDirectory As String = Directory.CreateDirectory(Path.Combine(BinDirectory, "DataProviders")).FullName
+
+    ''' <summary>
+    ''' A port on 127.0.0.1 where nothing listens.
+    ''' </summary>
+    Friend Shared Function FreePort() As Integer
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+    End Function
 
     ''' <summary>
     ''' Writes settings, "key=value" each, into RenlaLix.dll.config, then creates the server by its
@@ -46,6 +57,18 @@ Friend Class Rtd
 
     Friend Function Notified(Optional ByVal seconds As Integer = 20) As Boolean
         Return Updated.WaitOne(seconds * 1000)
+    End Function
+
+    ''' <summary>
+    ''' Reads the row's rtd_LastError topic until it is not 0 or 20 seconds pass, since a failed load
+    ''' sends no UpdateNotify. Returns the last value read.
+    ''' </summary>
+    Friend Function WaitForError(ByVal topicId As Integer, ParamArray strings As Object()) As Integer
+        Dim deadline = Date.Now.AddSeconds(20)
+        While CInt(Connect(topicId, strings)) = 0 AndAlso Date.Now < deadline
+            Threading.Thread.Sleep(100)
+        End While
+        Return CInt(Connect(topicId, strings))
     End Function
 
     Friend Function Connect(ByVal topicId As Integer, ParamArray strings As Object()) As Object

@@ -11,10 +11,7 @@ Friend Class WebServer
     Private ReadOnly Listener As New HttpListener
 
     Friend Sub New()
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Port = Rtd.FreePort()
         Listener.Prefixes.Add(String.Format("http://127.0.0.1:{0}/", Port))
         Listener.Start()
         Listener.BeginGetContext(AddressOf Answer, Nothing)
@@ -45,9 +42,7 @@ Friend Class WebServer
     ''' settings, "key=value" each, after DataSource, which points at this server unless they set it.
     ''' </summary>
     Friend Sub AddTable(ByVal name As String, ParamArray settings As String())
-        Dim directory = Path.Combine(Rtd.BinDirectory, "DataProviders")
-        IO.Directory.CreateDirectory(directory)
-        Dim plugin = Path.Combine(directory, name & ".dll")
+        Dim plugin = Path.Combine(Rtd.ProviderDirectory, name & ".dll")
         If Not File.Exists(plugin) Then File.Copy(Path.Combine(Rtd.BinDirectory, "WebDataProvider.dll"), plugin)
         File.WriteAllText(plugin & ".config", Rtd.Configuration({String.Format("DataSource=http://127.0.0.1:{0}/{{0}}.xml", Port)}.Concat(settings)))
     End Sub

@@ -54,11 +54,7 @@ Public Class WebTableTests
         Assert.Equal("MSFT", Rtd.Connect(1, "Status", "MSFT", "rtd_RowId"))
         Assert.Equal("Status", Rtd.Connect(2, "Status", "MSFT", "rtd_Table"))
         Assert.Equal(3, Rtd.Connect(3, "Status", "MSFT", "rtd_TopicCount"))
-        Dim deadline = Date.Now.AddSeconds(20)
-        While CInt(Rtd.Connect(4, "Status", "NOPE", "rtd_LastError")) = 0 AndAlso Date.Now < deadline
-            Threading.Thread.Sleep(100)
-        End While
-        Assert.Equal(404, Rtd.Connect(4, "Status", "NOPE", "rtd_LastError"))
+        Assert.Equal(404, Rtd.WaitForError(4, "Status", "NOPE", "rtd_LastError"))
         Assert.Contains("404", CStr(Rtd.Connect(5, "Status", "NOPE", "rtd_LastMessage")))
     End Sub
 
