@@ -129,11 +129,13 @@ Friend MustInherit Class DataManager
         Dim table As RtdTable = CType(e.Argument, RtdTable)
 
         'Actually does the loading
-        DoLoad(table)
-
         ' Cleared only after the load, so an Add for this table during its own load is
-        ' ignored.
-        table.InQueue = False
+        ' ignored. A load that throws clears it too, so the table is queued again later.
+        Try
+            DoLoad(table)
+        Finally
+            table.InQueue = False
+        End Try
         If IsCanceling Then
             ' Marks the result as cancelled, and RunNextTask then clears the queue.
             e.Cancel = True

@@ -74,7 +74,7 @@ Friend Class RtdRow
         If table.DataProvider IsNot Nothing Then
             DataFilePrefix = table.DataProvider.GetDataKey(Me.Keys)
             If Not String.IsNullOrEmpty(DataFilePrefix) Then
-                If System.IO.Path.GetExtension(DataFilePrefix) = "." Then
+                If DataFilePrefix.EndsWith(".", StringComparison.Ordinal) Then
                     DataFilePrefix = System.IO.Path.ChangeExtension(DataFilePrefix, ".xml")
                 End If
             End If

@@ -198,13 +198,6 @@ Class WebDataManager : Inherits DataManager
 											Thread.Sleep(100)
 										End Try
 									Next
-									' The rtd_StaticValues marker is removed before Update so it
-									' never becomes a field. The flag makes LoadRows skip this row
-									' from then on.
-									If rowData.ContainsKey("rtd_StaticValues") Then
-										row.StaticValues = True
-										rowData.Remove("rtd_StaticValues")
-									End If
 								End If
 							End If
 						Else
@@ -221,6 +214,9 @@ Class WebDataManager : Inherits DataManager
 			row.LastError = -2
 			row.LastMessage = ex.Message
 		Catch ex As DirectoryNotFoundException
+			row.LastError = -2
+			row.LastMessage = ex.Message
+		Catch ex As IOException
 			row.LastError = -2
 			row.LastMessage = ex.Message
 		Catch ex As UriFormatException
@@ -245,6 +241,12 @@ Class WebDataManager : Inherits DataManager
 		Select Case row.LastError
 			Case 0
 				'Loaded
+				' The rtd_StaticValues marker is removed before Update so it never becomes a
+				' field. The flag makes LoadRows skip this row from then on.
+				If rowData.ContainsKey("rtd_StaticValues") Then
+					row.StaticValues = True
+					rowData.Remove("rtd_StaticValues")
+				End If
 				row.Update(rowData, lastWrite)
 				UpdateExcel()
 		End Select
@@ -278,7 +280,9 @@ Class WebDataManager : Inherits DataManager
 				If ex.Status = WebExceptionStatus.ProtocolError Then
 					r = DirectCast(ex.Response, HttpWebResponse)
 					message = ex.Message
-					Return CInt(r.StatusCode)
+					Using r
+						Return CInt(r.StatusCode)
+					End Using
 				Else
 					message = ex.Message
 					Return CInt(ex.Status)

@@ -56,6 +56,21 @@ Public Class WebTableTests
         Assert.Equal(3, Rtd.Connect(3, "Status", "MSFT", "rtd_TopicCount"))
         Assert.Equal(404, Rtd.WaitForError(4, "Status", "NOPE", "rtd_LastError"))
         Assert.Contains("404", CStr(Rtd.Connect(5, "Status", "NOPE", "rtd_LastMessage")))
+        Dim longKey = New String("k"c, 300)
+        Web.Files(longKey & ".xml") = WebServer.Quote(1)
+        Assert.Equal(-2, Rtd.WaitForError(6, "Status", longKey, "rtd_LastError"))
+    End Sub
+
+    <Fact>
+    Public Sub ALoadThatThrowsLeavesTheTableToLoadAgain()
+        Web.Files("MSFT/X.xml") = WebServer.Quote(1)
+        Web.AddTable("Pairs", String.Format("DataSource=http://127.0.0.1:{0}/{{0}}/{{1}}.xml", Web.Port), "RefreshInterval=00:00:01", "NextRequestDelay=10")
+        Start()
+        Rtd.Connect(1, "Pairs", "MSFT", "X", "Last")
+        Rtd.Connect(2, "Pairs", "IBM", "Last")
+        Assert.Equal(1.0, Rtd.WaitFor(1, Function(value) True))
+        Web.Files("MSFT/X.xml") = WebServer.Quote(2)
+        Assert.Equal(2.0, Rtd.WaitFor(1, Function(value) CDbl(value) = 2))
     End Sub
 
     <Fact>
