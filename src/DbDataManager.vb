@@ -384,7 +384,7 @@ ByRef currentIndex As dbIndex)
                         command.Parameters(i).DbType = DbType.String
                         ' Eight-digit date text, matched by the 'YYYYMMDD' mask in
                         ' PrepareIndexWhereSql.
-                        command.Parameters(i).Value = CDate(row.DatabaseKeys(i)).ToString("yyyyMMdd")
+                        command.Parameters(i).Value = CDate(row.DatabaseKeys(i)).ToString("yyyyMMdd", CultureInfo.InvariantCulture)
 
                     Case DbType.DateTime, DbType.DateTime2
                         command.Parameters(i).DbType = DbType.String

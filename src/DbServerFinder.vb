@@ -24,6 +24,8 @@ Public NotInheritable Class DbServerFinder
         ByVal s As String,
         ByVal name As String) As String
 
+        ' A missing string holds no name
+        If String.IsNullOrEmpty(s) Then Return String.Empty
         ' Find name in includes case insensitive search
         Dim ix As Integer = s.IndexOf(name, StringComparison.OrdinalIgnoreCase)
         ' Absence is an empty string, not Nothing, so callers test with IsNullOrEmpty.

@@ -29,16 +29,16 @@ Friend NotInheritable Class OAuthBase
 
 		Dim result As New StringBuilder()
 
-		' Characters outside the unreserved set become "%" plus their character code in
-		' uppercase hex. For example, a space becomes %20 and "/" becomes %2F.
-		For Each c As Char In value
+		' UTF-8 bytes outside the unreserved set become "%" plus the byte in uppercase hex. For
+		' example, a space becomes %20, "/" becomes %2F and U+00E9 becomes %C3%A9.
+		For Each c As Byte In Encoding.UTF8.GetBytes(value)
 			' RFC 3986 [section 2.3]
-			If "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789-_.~".IndexOf(c) <> -1 Then
-				result.Append(c)
+			If "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789-_.~".IndexOf(ChrW(c)) <> -1 Then
+				result.Append(ChrW(c))
 			Else
 				result.Append("%" _
 							 & String.Format(CultureInfo.InvariantCulture, _
-											"{0:X2}", Convert.ToInt32(c)))
+											"{0:X2}", c))
 			End If
 		Next
 
@@ -59,8 +59,9 @@ Friend NotInheritable Class OAuthBase
 		decoded = value
 		result = value
 
-		' Each pass replaces every copy of the first "%XX" triple, then searches again from
-		' the start. A "%" in the last two positions ends the loop undecoded.
+		' Each pass replaces the "%XX" triple at i, then searches on after the character it
+		' became, so a decoded "%" is not decoded again. A "%" in the last two positions ends
+		' the loop undecoded.
 		Dim i As Integer = decoded.IndexOf("%"c)
 
 		While i >= 0 AndAlso i < decoded.Length - 2
@@ -69,9 +70,9 @@ Friend NotInheritable Class OAuthBase
 			' Non-hex digits after "%" make Int32.Parse throw a FormatException.
 			Dim x As Integer = Int32.Parse(z, System.Globalization.NumberStyles.HexNumber, CultureInfo.InvariantCulture)
 			Dim w As String = Chr(x)
-			value = value.Replace(result, w)
+			value = value.Remove(i, 3).Insert(i, w)
 			decoded = value
-			i = decoded.IndexOf("%"c)
+			i = decoded.IndexOf("%"c, i + 1)
 		End While
 
 		Return value
@@ -144,9 +145,9 @@ Friend NotInheritable Class OAuthBase
 
 		Dim a = result.ToString()
 		Dim b() = a.Split("&"c)
-		' Whole "key=value" strings are sorted, so pairs that share a key are ordered by
-		' value.
-		System.Array.Sort(b)
+		' Whole "key=value" strings are sorted in byte order, so pairs that share a key are
+		' ordered by value.
+		System.Array.Sort(b, StringComparer.Ordinal)
 		normalizedParameters = String.Join("&", b)
 
 		normalizedUrl = GetNormalizedUrl(url)

@@ -34,10 +34,12 @@ Public Class dbValue
 		dt = Nothing
 
 		'Try Excel-generated number according to OLE DATE format
-		If Double.TryParse(value, NumberStyles.Float, New NumberFormatInfo() With {.NumberDecimalSeparator = "."}, d) OrElse
-		 Double.TryParse(value, NumberStyles.Float, New NumberFormatInfo() With {.NumberDecimalSeparator = ","}, d) Then
-			' Any number is taken as an OLE date serial before date text is tried. 1.5 gives
-			' 1899-12-31 12:00, and "1,5" gives the same through the comma separator.
+		If (Double.TryParse(value, NumberStyles.Float, New NumberFormatInfo() With {.NumberDecimalSeparator = "."}, d) OrElse
+		 Double.TryParse(value, NumberStyles.Float, New NumberFormatInfo() With {.NumberDecimalSeparator = ","}, d)) AndAlso
+		 d > -657435.0 AndAlso d < 2958466.0 Then
+			' Any number in the OLE date range is taken as an OLE date serial before date text is
+			' tried. 1.5 gives 1899-12-31 12:00, and "1,5" gives the same through the comma
+			' separator. Numbers beyond it, such as "20240131", go on to the formats below.
 			Return DateTime.FromOADate(d)
 		End If
 

@@ -3,6 +3,8 @@ Public Class RuleTests
     <InlineData("System.Data.OleDb", "Provider=SQLOLEDB.1;Data Source=srv", "SqlServer")>
     <InlineData(Nothing, "Provider=OraOLEDB.Oracle;Data Source=orcl", "Oracle")>
     <InlineData("System.Data.OleDb", "Data Source=srv", "Unknown")>
+    <InlineData("System.Data.OleDb", Nothing, "Unknown")>
+    <InlineData("System.Data.Odbc", Nothing, "Unknown")>
     <InlineData("System.Data.Odbc", "Driver={MySQL ODBC 8.0 Unicode Driver};Server=127.0.0.1", "MySql")>
     <InlineData(Nothing, "Driver={SQL Server};Server=srv", "SqlServer")>
     <InlineData("System.Data.SqlClient", "Data Source=srv", "SqlServer")>
@@ -35,9 +37,20 @@ Public Class RuleTests
         Assert.Equal(DBNull.Value, dbValue.ExcelValueToDbValue("abc", DbType.Decimal))
         Assert.Equal(DBNull.Value, dbValue.ExcelValueToDbValue("  ", DbType.String))
         Assert.Equal(New Date(2024, 1, 31), dbValue.ExcelValueToDbValue("2024-01-31", DbType.Date))
+        Assert.Equal(New Date(2024, 1, 31), dbValue.ExcelValueToDbValue("20240131", DbType.Date))
         Assert.Equal(Date.FromOADate(45322.5), dbValue.ExcelValueToDbValue("45322.5", DbType.DateTime))
         Assert.Equal(New TimeSpan(10, 30, 0), dbValue.ExcelValueToDbValue("10:30:00", DbType.Time))
         Assert.Equal("MSFT", dbValue.ExcelValueToDbValue("MSFT", DbType.String))
+    End Sub
+
+    <Fact>
+    Public Sub SignatureBaseEncodesUtf8AndSortsParametersInByteOrder()
+        Assert.Equal("%C3%A9%20", OAuthBase.UrlEncode(ChrW(&HE9) & " "))
+        Dim normalizedUrl As String = Nothing
+        Dim normalizedParameters As String = Nothing
+        Dim parameters = {New KeyValuePair(Of String, String)("a", "1"), New KeyValuePair(Of String, String)("B", "2")}
+        OAuthBase.GenerateSignature(New Uri("http://127.0.0.1/q"), "GET", "secret", Nothing, parameters, normalizedUrl, normalizedParameters)
+        Assert.Equal("B=2&a=1", normalizedParameters)
     End Sub
 
     <Theory>
