@@ -40,7 +40,7 @@ Friend NotInheritable Class RtdConfiguration
             exeConfigurationFileMap.ExeConfigFilename = fileName
             Dim config As Configuration = ConfigurationManager.OpenMappedExeConfiguration(exeConfigurationFileMap, ConfigurationUserLevel.None)
             Dim settings As KeyValueConfigurationCollection = config.AppSettings.Settings
-            Dim appCulture As String = ConfigurationHelper.GetAppSettingsString("appCulture", Nothing)
+            Dim appCulture As String = ConfigurationHelper.GetString(settings, "appCulture", Nothing)
             ' An empty setting or an unknown culture name both fall back to the current
             ' culture rather than failing.
             If String.IsNullOrEmpty(appCulture) Then

@@ -7,8 +7,9 @@ Public Class ServerTests
 
     <Fact>
     Public Sub StatusTopicsAnswerAndUnknownNamesGiveNA()
-        Dim rtd As New Rtd("RefreshTimerInterval=1500")
+        Dim rtd As New Rtd("RefreshTimerInterval=1500", "appCulture=fr-FR")
         Try
+            Assert.Equal("fr-FR", RtdConfiguration.AppCultureInfo.Name)
             Dim getNewValues As Boolean
             Dim version = rtd.Server.ConnectData(1, New Object() {"RTD_SERVER_VERSION"}, getNewValues)
             Assert.Equal("2.0", version)
