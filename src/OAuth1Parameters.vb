@@ -23,7 +23,7 @@ Class OAuth1Parameters
 	''' Empty values are left out, except oauth_token. GenerateSignatureBase also keeps an empty
 	''' oauth_token, so the signed pairs and these pairs agree.
 	''' </summary>
-	Public Shadows ReadOnly Property Parameters As IEnumerable(Of KeyValuePair(Of String, String))
+	Public ReadOnly Property Parameters As IEnumerable(Of KeyValuePair(Of String, String))
 		Get
 			Dim list As New List(Of KeyValuePair(Of String, String))
 			If Not String.IsNullOrEmpty(oauth_consumer_key) Then

@@ -52,27 +52,19 @@ Friend NotInheritable Class OAuthBase
 	''' <returns>The decoded string.</returns>
 	''' <remarks>As defined in RFC 3986, section 2.</remarks>
 	Friend Shared Function UrlDecode(ByVal value As String) As String
-		Dim decoded, result As String
-
 		If String.IsNullOrEmpty(value) Then Return String.Empty
-
-		decoded = value
-		result = value
 
 		' Each pass replaces the "%XX" triple at i, then searches on after the character it
 		' became, so a decoded "%" is not decoded again. A "%" in the last two positions ends
 		' the loop undecoded.
-		Dim i As Integer = decoded.IndexOf("%"c)
+		Dim i As Integer = value.IndexOf("%"c)
 
-		While i >= 0 AndAlso i < decoded.Length - 2
-			result = decoded.Substring(i, 3)
-			Dim z = result.Substring(1)
+		While i >= 0 AndAlso i < value.Length - 2
+			Dim hexDigits = value.Substring(i + 1, 2)
 			' Non-hex digits after "%" make Int32.Parse throw a FormatException.
-			Dim x As Integer = Int32.Parse(z, System.Globalization.NumberStyles.HexNumber, CultureInfo.InvariantCulture)
-			Dim w As String = Chr(x)
-			value = value.Remove(i, 3).Insert(i, w)
-			decoded = value
-			i = decoded.IndexOf("%"c, i + 1)
+			Dim code As Integer = Int32.Parse(hexDigits, System.Globalization.NumberStyles.HexNumber, CultureInfo.InvariantCulture)
+			value = value.Remove(i, 3).Insert(i, Chr(code))
+			i = value.IndexOf("%"c, i + 1)
 		End While
 
 		Return value
@@ -95,7 +87,7 @@ Friend NotInheritable Class OAuthBase
 									 ByRef normalizedParameters As String) As String
 		Dim hash As Byte()
 
-		Dim signature As String = GenerateSignatureBase(url, httpMethod, parameters, normalizedUrl, normalizedParameters)
+		Dim signatureBase As String = GenerateSignatureBase(url, httpMethod, parameters, normalizedUrl, normalizedParameters)
 
 		Using hmac = New HMACSHA1()
 			' The key is always "consumerSecret&tokenSecret", with each part encoded. Without
@@ -105,7 +97,7 @@ Friend NotInheritable Class OAuthBase
 															 UrlEncode(consumerSecret), _
 															 If(String.IsNullOrEmpty(oauth_token_secret), "", UrlEncode(oauth_token_secret))))
 
-			hash = hmac.ComputeHash(Encoding.ASCII.GetBytes(signature))
+			hash = hmac.ComputeHash(Encoding.ASCII.GetBytes(signatureBase))
 		End Using
 
 		' HMAC-SHA1 yields 20 bytes, which encode to a 28-character Base64 string.
@@ -143,12 +135,11 @@ Friend NotInheritable Class OAuthBase
 		' empty builder.
 		result.Remove(0, 1)
 
-		Dim a = result.ToString()
-		Dim b() = a.Split("&"c)
+		Dim pairs() = result.ToString().Split("&"c)
 		' Whole "key=value" strings are sorted in byte order, so pairs that share a key are
 		' ordered by value.
-		System.Array.Sort(b, StringComparer.Ordinal)
-		normalizedParameters = String.Join("&", b)
+		System.Array.Sort(pairs, StringComparer.Ordinal)
+		normalizedParameters = String.Join("&", pairs)
 
 		normalizedUrl = GetNormalizedUrl(url)
 

@@ -29,21 +29,21 @@ Public NotInheritable Class YahooTwoPhaseOAuth1
         If request Is Nothing Then Return False
 
         Dim normalizedUrl As String = Nothing
-        Dim requestTokenSecret As String = Nothing
+        Dim normalizedParameters As String = Nothing
         Dim realm As String = Nothing
 
-        ' Accesstokensecret is currently always empty
-        Dim accessTokenSecret As String = ""
-        Dim postBodyString As String = Nothing
+        ' The access token and its secret are currently always empty
+        Dim accessToken As String = ""
+        Dim accessTokenSecret As String = Nothing
 
         ' Get parameters from the request
         Dim parameters = New OAuth1Parameters
         parameters.oauth_consumer_key = clientID
-        parameters.oauth_token = accessTokenSecret
+        parameters.oauth_token = accessToken
 
         ' Generate hash
         Dim sig As String = OAuthBase.GenerateSignature(
-          request.RequestUri, request.Method, clientSecret, postBodyString, parameters.Parameters, normalizedUrl, requestTokenSecret)
+          request.RequestUri, request.Method, clientSecret, accessTokenSecret, parameters.Parameters, normalizedUrl, normalizedParameters)
 
         ' Add parameters expected by oauth
         realm = GetRealm(request.RequestUri)
@@ -56,7 +56,7 @@ Public NotInheritable Class YahooTwoPhaseOAuth1
         ' Form the header content
         sb.AppendFormat("OAuth realm=""{0}""", realm)
         sb.AppendFormat(",oauth_consumer_key=""{0}""", clientID)
-        sb.AppendFormat(",oauth_token=""{0}""", OAuthBase.UrlEncode(accessTokenSecret))
+        sb.AppendFormat(",oauth_token=""{0}""", OAuthBase.UrlEncode(accessToken))
         sb.AppendFormat(",oauth_signature_method=""{0}""", "HMAC-SHA1")
         sb.AppendFormat(",oauth_signature=""{0}""", Uri.EscapeDataString(sig))
         sb.AppendFormat(",oauth_timestamp=""{0}""", parameters.oauth_timestamp)
@@ -120,16 +120,14 @@ Public NotInheritable Class YahooTwoPhaseOAuth1
         ByVal data As String,
         ByRef term As String) As String
 
-        Dim str As String = data
-        Dim strBegin As Integer = str.IndexOf(term, StringComparison.OrdinalIgnoreCase)
+        Dim strBegin As Integer = data.IndexOf(term, StringComparison.OrdinalIgnoreCase)
         If strBegin >= 0 Then
-            Dim strNeeded As String = str.Substring(strBegin + term.Length)
+            Dim strNeeded As String = data.Substring(strBegin + term.Length)
             If strNeeded.IndexOf("&"c) > 0 Then
                 strNeeded = strNeeded.Substring(0, strNeeded.IndexOf("&"c))
             End If
             Return strNeeded
         Else
-            str = Nothing
             Return Nothing
         End If
 
@@ -142,8 +140,7 @@ Public NotInheritable Class YahooTwoPhaseOAuth1
     Private Shared Function GetResponse(
         ByVal url As String,
         ByVal queryString As String) As String
-        Dim request As HttpWebRequest = Nothing
-        request = CType(WebRequest.Create(url), HttpWebRequest)
+        Dim request As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
         request.Method = "POST"
         request.ContentType = "application/x-www-form-urlencoded"
         ' ASCII encoding turns any non-ASCII character into "?", so the body must already be
@@ -165,8 +162,7 @@ Public NotInheritable Class YahooTwoPhaseOAuth1
         End Try
 
         Using reader = New StreamReader(response.GetResponseStream)
-            Dim result = reader.ReadToEnd
-            Return result
+            Return reader.ReadToEnd
         End Using
     End Function
 #End Region
