@@ -42,7 +42,7 @@ Friend Class DbServer
     Private _Name As String
     Private _ServerType As DbServerType = DbServerType.NotInitialized
 
-    Friend _Queries As IDbServerQueries
+    Private _Queries As IDbServerQueries
 
     ''' <summary>
     ''' Reached only through GetServer. Each known type sets its display name, quoting format

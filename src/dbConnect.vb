@@ -102,10 +102,8 @@ Public Class dbConnect
     ''' other exception is recorded and rethrown.
     ''' </summary>
     Private Function GetFactory(providerName As String) As DbProviderFactory
-        Dim dbFactory As DbProviderFactory = Nothing
         Try
-            dbFactory = DbProviderFactories.GetFactory(providerName)
-            Return dbFactory
+            Return DbProviderFactories.GetFactory(providerName)
         Catch ex As DbException
             Me.LastMessage = String.Format(CultureInfo.InvariantCulture, "GetFactory Exception: {0}", ex.Message)
         Catch ex As ArgumentException
@@ -114,7 +112,6 @@ Public Class dbConnect
             Me.LastMessage = String.Format(CultureInfo.InvariantCulture, "GetFactory Exception: {0}", ex.Message)
             Throw
         End Try
-        dbFactory = Nothing
         Return Nothing
     End Function
 
@@ -155,13 +152,13 @@ Public Class dbConnect
         Try
             conn = dbFactory.CreateConnection()
             If conn Is Nothing Then
-                Me.LastMessage = String.Format(CultureInfo.InvariantCulture, "CreateConnection Connection is Nothing")
+                Me.LastMessage = "CreateConnection Connection is Nothing"
                 Return conn
             End If
             ' A missing connection string still yields a connection, with no string assigned
             ' and LastMessage set.
             If connectionString Is Nothing Then
-                Me.LastMessage = String.Format(CultureInfo.InvariantCulture, "CreateConnection ConnectionString is Nothing")
+                Me.LastMessage = "CreateConnection ConnectionString is Nothing"
                 Return conn
             End If
             ' Environment variables are expanded before the timeout is added, and the expanded
@@ -173,26 +170,26 @@ Public Class dbConnect
             ' Timeout= appended, SQL Server Compact gets nothing, and all others get
             ' Connection Timeout=.
             If dbConnect.ConnectionTimeout > -1 Then
-                Dim cstmn As String = Nothing
+                Dim timeoutKeyword As String = Nothing
                 If TypeOf conn Is Odbc.OdbcConnection Then
                     DirectCast(conn, Odbc.OdbcConnection).ConnectionTimeout = dbConnect.ConnectionTimeout
                 ElseIf TypeOf conn Is OleDb.OleDbConnection Then
                     If providerName.IndexOf("Oracle", StringComparison.OrdinalIgnoreCase) > 0 Then
-                        cstmn = "Connect Timeout="
+                        timeoutKeyword = "Connect Timeout="
                     Else
-                        cstmn = "Connection Timeout="
+                        timeoutKeyword = "Connection Timeout="
                     End If
                 ElseIf providerName.StartsWith("System.Data.SqlServerCe", StringComparison.OrdinalIgnoreCase) Then
                     'not supported
                 Else
-                    cstmn = "Connection Timeout="
+                    timeoutKeyword = "Connection Timeout="
                 End If
-                If cstmn IsNot Nothing Then
+                If timeoutKeyword IsNot Nothing Then
                     ' A keyword already in the string wins over the shared value. With a
                     ' timeout of 30, "Data Source=x" becomes "Data Source=x;Connection
                     ' Timeout=30".
-                    If cnString.IndexOf(cstmn, StringComparison.OrdinalIgnoreCase) < 0 Then
-                        cnString = String.Format(CultureInfo.InvariantCulture, "{0};{1}{2}", cnString, cstmn, dbConnect.ConnectionTimeout)
+                    If cnString.IndexOf(timeoutKeyword, StringComparison.OrdinalIgnoreCase) < 0 Then
+                        cnString = String.Format(CultureInfo.InvariantCulture, "{0};{1}{2}", cnString, timeoutKeyword, dbConnect.ConnectionTimeout)
                     End If
                 End If
             End If

@@ -4,11 +4,10 @@
 Class dbDatabase
 	Friend Sub New(providerName As String, connectionString As String, defaultSchema As String)
 		Me.Connect = New dbConnect(providerName, connectionString)
-		Dim dbsType As DbServerType
 		' The server type is worked out from the provider name and connection string. It selects
 		' the DbServer whose type helper maps column types.
-		dbsType = DbServerFinder.GetServerType(providerName, connectionString)
-		Me.ServerInfo = DbServer.GetServer(dbsType)
+		Dim serverType As DbServerType = DbServerFinder.GetServerType(providerName, connectionString)
+		Me.ServerInfo = DbServer.GetServer(serverType)
 		Me.DefaultSchema = defaultSchema
 	End Sub
 
