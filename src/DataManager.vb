@@ -12,7 +12,7 @@ Imports System.Data.Odbc
 ''' directly with Excel and the other with COM (used by VBA or VB6).</remarks>
 Friend MustInherit Class DataManager
 
-    ' True if all loads are stopped or false if at least one is active
+    ' False if all loads are stopped or true if at least one is active
     Private _IsRunning As Boolean = False
 
     ''' <summary>
@@ -147,7 +147,6 @@ Friend MustInherit Class DataManager
     ' Called when worker thread terminates. Once a task is completed, it automatically
     ' moves to next task
     Private Sub Worker_RunWorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
-        Dim error_ As System.Exception = e.Error
         ' The next task starts whether this load failed or not.
         RunNextTask()
     End Sub

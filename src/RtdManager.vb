@@ -55,8 +55,7 @@ Friend Class RtdManager
         System.Array.Copy(Strings, index, pathValues, 0, Strings.Length - 1 - index)
         Dim key = String.Join(".", DirectCast(pathValues, String()))
 
-        Dim row As RtdRow = Nothing
-        row = table.GetRow(key, pathValues)
+        Dim row As RtdRow = table.GetRow(key, pathValues)
 
         If row Is Nothing Then
             Return Nothing
@@ -70,40 +69,40 @@ Friend Class RtdManager
         Dim databaseTableName As String
 
         Dim table As RtdTable = Nothing
-        Dim key1 = CStr(Strings.GetValue(0))
-        If Tables.TryGetValue(key1, table) Then
+        Dim providerName = CStr(Strings.GetValue(0))
+        If Tables.TryGetValue(providerName, table) Then
             Return table
         End If
 
         ' A provider not seen before is loaded from configuration; one cached as Nothing stops
         ' here.
-        If Not DbProviders.TryGetValue(key1, table) Then
-            table = New RtdTable(key1)
+        If Not DbProviders.TryGetValue(providerName, table) Then
+            table = New RtdTable(providerName)
             RtdConfiguration.LoadTableConfiguration(table)
         ElseIf table Is Nothing Then
             Return Nothing
         End If
 
         If table.IsErrorTable Then
-            DbProviders(key1) = Nothing
+            DbProviders(providerName) = Nothing
             Return Nothing
         End If
 
         If table.IsWebTable Then
             table.DataManager = WebDataManager
-            Tables(key1) = table
+            Tables(providerName) = table
             Return table
         End If
 
         Dim serverType = table.ServerType
         Select Case serverType
             Case DbServerType.NotInitialized, DbServerType.Unknown
-                DbProviders(key1) = Nothing
+                DbProviders(providerName) = Nothing
                 Return Nothing
         End Select
 
-        If Not DbProviders.ContainsKey(key1) Then
-            DbProviders(key1) = table
+        If Not DbProviders.ContainsKey(providerName) Then
+            DbProviders(providerName) = table
         End If
 
         Dim schema As String = Nothing
@@ -116,19 +115,19 @@ Friend Class RtdManager
         Dim server = DbServer.GetServer(serverType)
         databaseTableName = server.QualifiedName(schema, objectName)
 
-        Dim key2 = key1 & "." & databaseTableName
+        Dim tableKey = providerName & "." & databaseTableName
         ' A second topic for the same database object reuses its table. Otherwise a new table
         ' is loaded from the provider's configuration and given the object name.
-        If Tables.TryGetValue(key2, table) Then
+        If Tables.TryGetValue(tableKey, table) Then
             Return table
         End If
 
-        table = New RtdTable(key1)
+        table = New RtdTable(providerName)
         RtdConfiguration.LoadTableConfiguration(table)
 
         table.DatabaseTableName = databaseTableName
 
-        Tables.Add(key2, table)
+        Tables.Add(tableKey, table)
 
         Dim serverName = DbNameHelper.GetServer(table.ConnectionString)
         Dim database = DbNameHelper.GetDatabase(table.ConnectionString)
@@ -160,7 +159,6 @@ Friend Class RtdManager
 
         For Each databaseDataManager In DatabaseDataManagers.Values.ToArray
             databaseDataManager.ServerTerminate()
-            databaseDataManager = Nothing
         Next
 
         ' Clearing the caches makes the next topic reload configuration and create new data

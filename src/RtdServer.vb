@@ -198,14 +198,14 @@ Public Class RtdServer
         ' A callback that does not implement the interface is not kept, and Update then does
         ' nothing.
         If TypeOf CallbackObject Is Microsoft.Office.Interop.Excel.IRTDUpdateEvent Then
-            ExcelRTDUpdate = CType(CallbackObject, Microsoft.Office.Interop.Excel.IRTDUpdateEvent)
+            ExcelRTDUpdate = CallbackObject
         End If
 
         RtdConfiguration.LoadConfiguration()
 
         ' The interval is in milliseconds. AutoReset makes the timer fire repeatedly, but it is
         ' not started here.
-        RefreshTimer = New Timers.Timer(CDbl(RtdConfiguration.RefreshTimerInterval))
+        RefreshTimer = New Timers.Timer(RtdConfiguration.RefreshTimerInterval)
         RefreshTimer.AutoReset = True
         AddHandler RefreshTimer.Elapsed, AddressOf RtdServer.RefreshTimer_Elapsed
 

@@ -48,8 +48,7 @@ Friend Class RtdTopic
     Friend Function GetData() As Object Implements IRtdTopic.GetData
         LastUpdate = Row.LastUpdate
         Dim value = Row.GetData(Column.Name)
-        If TypeOf value Is ErrorWrapper Then
-        Else
+        If TypeOf value IsNot ErrorWrapper Then
             ' An error value is still returned, but LastValue keeps the last good value for the
             ' next comparison.
             LastValue = value

@@ -99,17 +99,12 @@ Class WebDataManager : Inherits DataManager
 
 		'Process cache hit
 		Dim rowData As Dictionary(Of String, Object) = New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-		Dim fileError As Integer
-		fileError = row.Table.DataProvider.GetDataFromFile(row.Keys, rowData, fileName)
+		Dim fileError As Integer = row.Table.DataProvider.GetDataFromFile(row.Keys, rowData, fileName)
 		If fileError <> 0 Then
 			Return
 		End If
 
-		Dim lastWrite As DateTime
-		Dim fi As FileInfo = New FileInfo(fileName)
-		lastWrite = fi.LastWriteTime
-
-		row.Update(rowData, lastWrite)
+		row.Update(rowData, New FileInfo(fileName).LastWriteTime)
 	End Sub
 
 	Private Sub LoadRow(row As RtdRow, ByRef nextDelayRequired As Boolean)
@@ -264,8 +259,7 @@ Class WebDataManager : Inherits DataManager
 	''' </summary>
 	Friend Shared Function DownloadData(url As String, useYahooKey As Boolean, fileName As String, ByRef message As String) As Integer
 		Try
-			Dim wr As HttpWebRequest = Nothing
-			wr = DirectCast(WebRequest.Create(url), HttpWebRequest)
+			Dim wr As HttpWebRequest = DirectCast(WebRequest.Create(url), HttpWebRequest)
 			wr.Method = "GET"
 			' Requests are signed only for Yahoo tables with a non-empty consumer secret; all
 			' others go out unsigned.
