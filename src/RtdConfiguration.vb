@@ -94,7 +94,7 @@ Friend NotInheritable Class RtdConfiguration
                             Dim dailyListener As New TextWriterTraceListener(LogFileName)
                             Trace.Listeners.Add(dailyListener)
                         End If
-                    Catch ex1 As ArgumentNullException
+                    Catch ex As ArgumentNullException
                     End Try
                     ' Written after the listener is added, so a delete failure is recorded in
                     ' the new log.
@@ -103,7 +103,7 @@ Friend NotInheritable Class RtdConfiguration
                     End If
                 End If
             End If
-        Catch ex2 As System.Configuration.ConfigurationErrorsException
+        Catch ex As System.Configuration.ConfigurationErrorsException
         End Try
         ' Runs outside the Try block, so the cache folder default also applies when the config
         ' file is invalid.
@@ -118,9 +118,9 @@ Friend NotInheritable Class RtdConfiguration
             Try
                 Directory.CreateDirectory(path)
             Catch ex As System.IO.IOException
-            Catch ex1 As System.UnauthorizedAccessException
-            Catch ex2 As System.ArgumentException
-            Catch ex3 As System.NotSupportedException
+            Catch ex As System.UnauthorizedAccessException
+            Catch ex As System.ArgumentException
+            Catch ex As System.NotSupportedException
             End Try
         End If
     End Sub
@@ -182,7 +182,7 @@ Friend NotInheritable Class RtdConfiguration
                     Exit For
                 End If
             Next
-        Catch ex2 As System.Configuration.ConfigurationErrorsException
+        Catch ex As System.Configuration.ConfigurationErrorsException
             Return
         End Try
     End Sub
@@ -202,12 +202,12 @@ Friend NotInheritable Class RtdConfiguration
                 End If
             Next
             Return Nothing
-        Catch e As System.IO.FileNotFoundException
+        Catch ex As System.IO.FileNotFoundException
         Catch ex As System.IO.FileLoadException
-        Catch ex1 As System.BadImageFormatException
-        Catch ex2 As System.Security.SecurityException
-        Catch ex3 As System.Reflection.TargetInvocationException
-        Catch ex4 As System.MissingMethodException
+        Catch ex As System.BadImageFormatException
+        Catch ex As System.Security.SecurityException
+        Catch ex As System.Reflection.TargetInvocationException
+        Catch ex As System.MissingMethodException
         End Try
         Return Nothing
     End Function
