@@ -26,12 +26,8 @@ Public Class dbValue
 	End Function
 
 	Private Shared Function ExcelValueToDateTime(value As String) As Object
-		ExcelValueToDateTime = Nothing
 		Dim dt As DateTime
 		Dim d As Double
-
-		' NoCurrentDateDefault gives time-only text the date 0001-01-01 instead of today.
-		dt = Nothing
 
 		'Try Excel-generated number according to OLE DATE format
 		If (Double.TryParse(value, NumberStyles.Float, New NumberFormatInfo() With {.NumberDecimalSeparator = "."}, d) OrElse
@@ -44,6 +40,7 @@ Public Class dbValue
 		End If
 
 		'Try Current Culture
+		' NoCurrentDateDefault gives time-only text the date 0001-01-01 instead of today.
 		If DateTime.TryParse(value, CultureInfo.CurrentCulture, DateTimeStyles.NoCurrentDateDefault, dt) Then
 			Return dt
 		End If
