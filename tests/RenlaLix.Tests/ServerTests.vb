@@ -2,7 +2,7 @@
 
 Public Class ServerTests
     Private Shared Function IsNA(ByVal value As Object) As Boolean
-        Return TypeOf value Is ErrorWrapper AndAlso CType(value, ErrorWrapper).ErrorCode = &H800A07FA
+        Return TypeOf value Is ErrorWrapper AndAlso CType(value, ErrorWrapper).ErrorCode = ExcelFunctions.CVErrEnum.ErrNA
     End Function
 
     <Fact>
