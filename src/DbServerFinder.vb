@@ -116,10 +116,10 @@ Public NotInheritable Class DbServerFinder
         Else
             ' Driver names that are not recognised fall back to the driver's file name, and
             ' only the Oracle file is recognised there.
-            Dim d As String = OdbcTools.OdbcDriverFile(s)
-            If String.IsNullOrEmpty(d) Then
+            Dim driverFile As String = OdbcTools.OdbcDriverFile(s)
+            If String.IsNullOrEmpty(driverFile) Then
                 serverType = DbServerType.Unknown
-            ElseIf d.ToUpper(CultureInfo.InvariantCulture).Contains("SQORA32.DLL") Then
+            ElseIf driverFile.ToUpper(CultureInfo.InvariantCulture).Contains("SQORA32.DLL") Then
                 serverType = DbServerType.Oracle
             Else
                 serverType = DbServerType.Unknown
@@ -136,11 +136,11 @@ Public NotInheritable Class DbServerFinder
         ByRef serverType As DbServerType)
 
         Dim s As String = GetTerm(connectionString, "DSN=")
-        Dim t As String = OdbcTools.DsnDriver(s)
-        If String.IsNullOrEmpty(t) Then
+        Dim driverName As String = OdbcTools.DsnDriver(s)
+        If String.IsNullOrEmpty(driverName) Then
             serverType = DbServerType.Unknown
         Else
-            ParseOdbcString("Driver=" & t, serverType)
+            ParseOdbcString("Driver=" & driverName, serverType)
         End If
     End Sub
 
